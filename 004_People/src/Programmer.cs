@@ -2,6 +2,8 @@ namespace People
 {
 	public class Programmer : person
 	{
+		private int _avgHoursSleepPerNight;
+
 		public Programmer() { }
 		public Programmer(string firstName, string lastName) : base(firstName, lastName)
 		{

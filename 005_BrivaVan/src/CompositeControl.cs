@@ -5,7 +5,7 @@ namespace BrivaVan {
   /// <summary>
   /// Composite control; its only child is a fixed literal heading.
   /// </summary>
-  public class CompositeControl : Control {
+  public partial class CompositeControl {
     /// <summary>
     /// Runs lazily, when ASP.NET first needs the child controls.
     /// </summary>

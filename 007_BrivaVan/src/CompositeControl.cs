@@ -3,7 +3,7 @@ using System.Web.UI.WebControls;
 
 namespace BrivaVan
 {
-    public class CompositeControl : WebControl
+    public partial class CompositeControl : WebControl
     {
         /// <summary>
         /// The parameterless WebControl base constructor makes this control render as a span tag.

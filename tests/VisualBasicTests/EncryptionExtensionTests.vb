@@ -1,0 +1,30 @@
+Imports System.IO
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports System.Xml
+Imports EncryptionExtension
+Imports Xunit
+
+Public Class EncryptionExtensionTests
+    Const Envelope As String = "<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
+        "<Echo xmlns=""http://tempuri.org/""><text>Hello, world</text></Echo></soap:Body></soap:Envelope>"
+
+    Private Shared Function FirstValue(ByVal stream As Stream) As String
+        Dim document As New XmlDocument
+        document.Load(stream)
+        Return document.DocumentElement.FirstChild.FirstChild.FirstChild.InnerText
+    End Function
+
+    <Fact>
+    Public Sub EncryptSoapWritesDesBytesThatDecryptSoapReverses()
+        Dim extension As New EncryptionExtension.EncryptionExtension
+        Dim encrypted As MemoryStream = extension.EncryptSoap(New MemoryStream(Encoding.UTF8.GetBytes(Envelope)))
+
+        Dim numbers As String = FirstValue(encrypted)
+        Assert.Matches("^\d{1,3}( \d{1,3})*$", numbers)
+        ' "Hello, world" is 12 bytes; DES pads it to two 8-byte blocks.
+        Assert.Equal(16, numbers.Split(" "c).Length)
+
+        Assert.Equal("Hello, world", FirstValue(extension.DecryptSoap(encrypted)))
+    End Sub
+End Class
