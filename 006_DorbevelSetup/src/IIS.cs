@@ -20,8 +20,11 @@ namespace Dorbevel.Setup
 		public static bool CreateVirtualDirectories()
 		{
 			bool bRet = false;
+			bool bExists;
+			// Where no IIS provider is installed, the check throws instead of answering false.
+			try { bExists = DirectoryEntry.Exists(IISSchemaClassName); } catch { bExists = false; }
 
-			if(!DirectoryEntry.Exists(IISSchemaClassName))
+			if(!bExists)
 			{
 				Tools.Log(LogEntryType.Fail,"IIS does not exist.");
 				return false;

@@ -330,7 +330,7 @@ namespace Dorbevel.Setup
 			// Enable the new color for traversed links, then do navigate
 			lnkSetupLog.Links[lnkSetupLog.Links.IndexOf(e.Link)].Visited = true;
 			// Opens the log with the shell's default program for .log files.
-			Process.Start(Path.Combine(txtPath.Text, "setup.log"));
+			Process.Start(Path.Combine(txtPath.Text, "Setup.log"));
 		}
 
 		private bool CreateMakeAll() 
