@@ -3,6 +3,7 @@ Imports System.Security.Cryptography
 Imports System.IO
 Imports System.Xml
 Imports System.Text
+Imports System.Configuration
 
 Public Class EncryptionExtension
     Inherits SoapExtension
@@ -15,8 +16,9 @@ Public Class EncryptionExtension
 
     Dim currentTarget As Target
 
-    Dim key() As Byte = New Byte(7) {&H11, &H22, &H33, &H44, &H55, &H66, &H77, &H88}
-    Dim IV() As Byte = New Byte(7) {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
+    ' Both settings hold 8 bytes as decimal numbers split by spaces, for example "1 2 3 4 5 6 7 8".
+    Dim key() As Byte = ConvertStringToByteArray(ConfigurationManager.AppSettings("EncryptionExtension.Key"))
+    Dim IV() As Byte = ConvertStringToByteArray(ConfigurationManager.AppSettings("EncryptionExtension.IV"))
 
 #Region "SoapExtension Overrides"
     Public Overrides Function GetInitializer(ByVal methodInfo As LogicalMethodInfo, ByVal attribute As SoapExtensionAttribute) As Object

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Xml
@@ -24,6 +25,11 @@ Public Class EncryptionExtensionTests
         Assert.Matches("^\d{1,3}( \d{1,3})*$", numbers)
         ' "Hello, world" is 12 bytes; DES pads it to two 8-byte blocks.
         Assert.Equal(16, numbers.Split(" "c).Length)
+        ' The key and IV are the settings in this project's App.config.
+        Dim bytes() As Byte = Array.ConvertAll(numbers.Split(" "c), Function(n) Byte.Parse(n))
+        Dim decryptor As ICryptoTransform = New DESCryptoServiceProvider().CreateDecryptor(
+            New Byte() {1, 2, 3, 4, 5, 6, 7, 8}, New Byte() {8, 7, 6, 5, 4, 3, 2, 1})
+        Assert.Equal("Hello, world", Encoding.UTF8.GetString(decryptor.TransformFinalBlock(bytes, 0, bytes.Length)))
 
         Assert.Equal("Hello, world", FirstValue(extension.DecryptSoap(encrypted)))
     End Sub
