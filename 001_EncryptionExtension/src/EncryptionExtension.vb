@@ -138,19 +138,22 @@ Public Class EncryptionExtension
         node = document.SelectSingleNode("//soap:Body", nsManager)
         node = node.FirstChild.FirstChild
 
-        Dim theBytes() As Byte = Encrypt(node.InnerText)
+        ' A method with no parameters or no return value has no first value to encrypt.
+        If node IsNot Nothing Then
+            Dim theBytes() As Byte = Encrypt(node.InnerText)
 
 
-        Dim sb As New StringBuilder
-        For n As Integer = 0 To theBytes.Length - 1
-            If n = theBytes.Length - 1 Then
-                sb.Append(theBytes(n))
-            Else
-                sb.Append(theBytes(n) & " ")
-            End If
-        Next
+            Dim sb As New StringBuilder
+            For n As Integer = 0 To theBytes.Length - 1
+                If n = theBytes.Length - 1 Then
+                    sb.Append(theBytes(n))
+                Else
+                    sb.Append(theBytes(n) & " ")
+                End If
+            Next
 
-        node.InnerText = sb.ToString
+            node.InnerText = sb.ToString
+        End If
 
         Dim mstream As New MemoryStream
         document.Save(mstream)
@@ -173,11 +176,13 @@ Public Class EncryptionExtension
         node = document.SelectSingleNode("//soap:Body", nsManager)
         node = node.FirstChild.FirstChild
 
-        Dim theBytes() As Byte = Decrypt(node.InnerText)
-        Dim decrypted As String
+        If node IsNot Nothing Then
+            Dim theBytes() As Byte = Decrypt(node.InnerText)
+            Dim decrypted As String
 
-        decrypted = Encoding.UTF8.GetString(theBytes)
-        node.InnerText = decrypted
+            decrypted = Encoding.UTF8.GetString(theBytes)
+            node.InnerText = decrypted
+        End If
 
         Dim mstream As New MemoryStream
         mstream.Position = 0

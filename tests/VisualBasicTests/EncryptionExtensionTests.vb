@@ -33,4 +33,15 @@ Public Class EncryptionExtensionTests
 
         Assert.Equal("Hello, world", FirstValue(extension.DecryptSoap(encrypted)))
     End Sub
+
+    <Fact>
+    Public Sub AMessageWithNoValuePassesUnchanged()
+        Const NoValue As String = "<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
+            "<PingResponse xmlns=""http://tempuri.org/"" /></soap:Body></soap:Envelope>"
+        Dim extension As New EncryptionExtension.EncryptionExtension
+        Dim document As New XmlDocument
+        document.Load(extension.DecryptSoap(extension.EncryptSoap(New MemoryStream(Encoding.UTF8.GetBytes(NoValue)))))
+
+        Assert.Equal(NoValue, document.DocumentElement.OuterXml)
+    End Sub
 End Class
