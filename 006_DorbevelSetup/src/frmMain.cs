@@ -296,7 +296,15 @@ namespace Dorbevel.Setup
 			}
 
 			// change the default document
-			SwapDefault();
+			try
+			{
+				SwapDefault();
+			}
+			catch (Exception ex)
+			{
+				Tools.Log(LogEntryType.Fail, "Cannot change the default document", ex);
+				Ok = false;
+			}
 
 			// perform any setup not covered elsewhere
 			Ok &= Custom.CustomSetup();
@@ -387,6 +395,9 @@ namespace Dorbevel.Setup
 			string TargetDefault = Path.Combine(txtPath.Text, "_default.htm");
 			string DefaultFile = Path.Combine(txtPath.Text, "default.htm");
 			string TempDefaultFile = Path.Combine(txtPath.Text, "temp_default.htm");
+
+			// Without _default.htm there is nothing to swap in, as after an earlier run.
+			if (!File.Exists(TargetDefault)) return;
 
 			// rename the original default.htm file
 			File.Move(DefaultFile, TempDefaultFile);
