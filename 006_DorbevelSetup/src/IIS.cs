@@ -119,9 +119,10 @@ namespace Dorbevel.Setup
 			}
 			catch(Exception ex)
 			{
-				// Find throws when the virtual directory is absent. This exact message means there
-				// is nothing to delete, so creation goes ahead.
-				if(ex.Message !=  "The system cannot find the path specified.")
+				// Find throws when the virtual directory is absent. This HRESULT, of "The system
+				// cannot find the path specified." in any language, means there is nothing to
+				// delete, so creation goes ahead.
+				if(ex.HResult != unchecked((int)0x80070003))
 				{
 					Tools.Log(LogEntryType.Fail,"Cannot delete virtual root '" + VirtualPath + "'", ex);
 					return false;
