@@ -239,7 +239,7 @@ namespace Dorbevel.Setup
 
 			for(i=0;i<subdir.Length;i++)
 			{
-				RecursiveAllowWrite(subdir[i].FullName);
+				bContinue &= RecursiveAllowWrite(subdir[i].FullName);
 			}
 			return bContinue;
 		}

@@ -359,12 +359,14 @@ namespace Dorbevel.Setup
 
 			try 
 			{ 
-				// Use short path to overcome spaces in path
+				// Use short path to overcome spaces in path; ShortPathName logs its failure.
+				string ShortPath = Tools.ShortPathName(txtPath.Text);
+				if (ShortPath == String.Empty) return false;
 				StreamWriter writer = File.CreateText(FileName);
 				writer.WriteLine("@echo off");
 				// The short path keeps the quoted variable free of spaces for nmake. Running
 				// "MakeAll.bat clean" cleans; any other argument, or none, builds all samples.
-				writer.WriteLine("set \"WROXSAMPLEPATH=" + Tools.ShortPathName(txtPath.Text) + "\"");
+				writer.WriteLine("set \"WROXSAMPLEPATH=" + ShortPath + "\"");
 				writer.WriteLine();
 				writer.WriteLine(@"if ""%1"" == ""clean"" (");
 				writer.WriteLine("echo Cleaning all samples");
