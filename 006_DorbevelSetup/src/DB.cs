@@ -28,8 +28,7 @@ namespace Dorbevel.Setup
 				Doc.Load(Path.Combine(Tools.InstallDir, "Setup.xml"));
 
 				// Create Xml document navigator
-				IXPathNavigable nav = Doc.CreateNavigator();
-				XPathNavigator n = nav.CreateNavigator();
+				XPathNavigator n = Doc.CreateNavigator();
 				n.MoveToRoot();
 
 				// Select relevant Xml data
@@ -42,7 +41,7 @@ namespace Dorbevel.Setup
 				AddSqlUser();
 
 				// Specific users
-				string UserName;
+				string DBName;
 				// This is the anonymous web account; server WEB1 gives "WEB1\IUSR_WEB1".
 				string User = Tools.ServerName + @"\IUSR_" + Tools.ServerName;
 				AddSqlUser(User);
@@ -53,23 +52,23 @@ namespace Dorbevel.Setup
 				while (xpni.MoveNext())
 				{
 					// Parse each row, creating the databases and users
-					UserName = xpni.Current.GetAttribute("Name", xpni.Current.NamespaceURI);
-					Tools.ProgressUpdate(xpni.CurrentPosition, "Adding database " + UserName);
+					DBName = xpni.Current.GetAttribute("Name", xpni.Current.NamespaceURI);
+					Tools.ProgressUpdate(xpni.CurrentPosition, "Adding database " + DBName);
 
 					// An existing database is left untouched and gets no user added, so rerunning
 					// setup does not recreate its data.
-					if (DatabaseExists(UserName))
+					if (DatabaseExists(DBName))
 					{
-						Tools.Log(LogEntryType.Info , "Database '" + UserName + "' already exists.");
+						Tools.Log(LogEntryType.Info , "Database '" + DBName + "' already exists.");
 					}
 					else
 					{
-						CreateDb(UserName,
+						CreateDb(DBName,
 							xpni.Current.GetAttribute("Script", xpni.Current.NamespaceURI),
 							xpni.Current.GetAttribute("DefaultData", xpni.Current.NamespaceURI),
 							xpni.Current.GetAttribute("DefaultLog", xpni.Current.NamespaceURI));
 		
-						AddDatabaseUser(UserName);
+						AddDatabaseUser(DBName);
 					}
 				}
 			} 

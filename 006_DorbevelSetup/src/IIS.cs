@@ -13,16 +13,15 @@ namespace Dorbevel.Setup
 	/// </summary>
 	public class IIS
 	{
-		const string IISSchemaClassName = "IIS://localhost/w3svc/1/root";
+		const string IISRootPath = "IIS://localhost/w3svc/1/root";
 		static string _ApplicationRootName;
 		static string _InstallDirName;
 
 		public static bool CreateVirtualDirectories()
 		{
-			bool bRet = false;
 			bool bExists;
 			// Where no IIS provider is installed, the check throws instead of answering false.
-			try { bExists = DirectoryEntry.Exists(IISSchemaClassName); } catch { bExists = false; }
+			try { bExists = DirectoryEntry.Exists(IISRootPath); } catch { bExists = false; }
 
 			if(!bExists)
 			{
@@ -69,14 +68,14 @@ namespace Dorbevel.Setup
 						sPath,
 						nodeit.Current.GetAttribute("Rooted",nodeit.Current.NamespaceURI) != ""))
 					{
-						bContinue &= bRet;
+						bContinue = false;
 					}
 				}
 			}
 			catch (Exception ex)
 			{
 				Tools.Log(LogEntryType.Fail,"Create Virtual Directories: ",ex);
-				bContinue &= bRet;			
+				bContinue = false;			
 			}
 			finally
 			{
@@ -105,7 +104,7 @@ namespace Dorbevel.Setup
 				VirtualPath = System.IO.Path.Combine(_ApplicationRootName,VirtualPath);
 			}
 
-			DirectoryEntry parentEntry = new DirectoryEntry(IISSchemaClassName);
+			DirectoryEntry parentEntry = new DirectoryEntry(IISRootPath);
 			
 			try
 			{
@@ -187,8 +186,6 @@ namespace Dorbevel.Setup
 
 		public static bool ConfigureFilePermissions()
 		{
-			bool bRet = false;
-
 			Tools.Log(LogEntryType.Mark,"Configuring file permissions");
 
 			bool bContinue = true;
@@ -216,7 +213,7 @@ namespace Dorbevel.Setup
 			catch (Exception ex)
 			{
 				Tools.Log(LogEntryType.Fail,"File permissions",ex);
-				bContinue &= bRet;			
+				bContinue = false;			
 			}
 			finally
 			{

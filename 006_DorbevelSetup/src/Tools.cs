@@ -33,7 +33,7 @@ namespace Dorbevel.Setup
 
 		
 		/// <summary>
-		/// Every entry is appended to Setup.log in the install directory, so SetGlobabls must run
+		/// Every entry is appended to Setup.log in the install directory, so SetGlobals must run
 		/// first or Path.Combine throws and the user sees a message box instead.
 		/// </summary>
 		public static void Log(LogEntryType EntryType , string Message, Exception Ex)
@@ -96,19 +96,19 @@ namespace Dorbevel.Setup
 			// The builder starts with capacity 260, the classic MAX_PATH, and the same size is
 			// passed to the API.
 			StringBuilder	builder = new StringBuilder(" ", 260); 
-			int				shortFileName = GetShortPathName(LongPath, builder, 260);
+			int				shortPathLength = GetShortPathName(LongPath, builder, 260);
 			
 			
 			// GetShortPathName returns the length copied without the terminating null, or the
 			// needed size if the buffer is too small; a result that differs from the builder's
 			// length is treated as failure, so callers get an empty string rather than a partial
 			// path.
-			if (shortFileName==0 || shortFileName!=builder.Length)
+			if (shortPathLength==0 || shortPathLength!=builder.Length)
 			{
 				//Error getting short file name
 				string ErrorMessage = "Error generating short path for '" + LongPath + ".";
 				
-				if (shortFileName==0)
+				if (shortPathLength==0)
 					ErrorMessage += " GetShortPathName() API call returned 0.";
 				
 				Log(LogEntryType.Fail , ErrorMessage);
@@ -177,7 +177,7 @@ namespace Dorbevel.Setup
 		/// <summary>
 		/// Must be called before logging or any property is read; until then every value is null.
 		/// </summary>
-		public static void SetGlobabls(string InstallDir)
+		public static void SetGlobals(string InstallDir)
 		{
 			//Path
 			_InstallDir = InstallDir;

@@ -262,7 +262,7 @@ namespace Dorbevel.Setup
 			// Clear feedback mechanism
 			lnkSetupLog.Text = "";
 
-			Tools.SetGlobabls(txtPath.Text);
+			Tools.SetGlobals(txtPath.Text);
 			Tools.Log(LogEntryType.Mark, "-------------------------------------------");
 			Tools.Log(LogEntryType.Mark, "Configuration started");
 
