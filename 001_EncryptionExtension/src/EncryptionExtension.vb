@@ -64,18 +64,18 @@ Public Class EncryptionExtension
     End Function
 
     Private Sub Decrypt()
-        Dim newStream As New MemoryStream()
+        Dim received As New MemoryStream()
         If currentDecryptMode = DecryptMode.Request Or currentDecryptMode = DecryptMode.Response Then
             Dim Reader As New StreamReader(oldStream)
-            Dim writer As New StreamWriter(newStream)
+            Dim writer As New StreamWriter(received)
             writer.WriteLine(Reader.ReadToEnd)
             writer.Flush()
-            newStream = DecryptSoap(newStream)
-            Copy(newStream, Me.newStream)
+            received = DecryptSoap(received)
+            Copy(received, newStream)
         Else
-            Copy(oldStream, Me.newStream)
+            Copy(oldStream, newStream)
         End If
-        Me.newStream.Position = 0
+        newStream.Position = 0
     End Sub
 
     Private Sub Encrypt()

@@ -21,10 +21,10 @@ Public Class CompositeTableControl
     ''' </summary>
     Protected Overrides Sub CreateChildControls()
 
-        Controls.Add(new Simple)
+        Controls.Add(New Simple)
 
 
-        context.Trace.Write("CompositeTableControl", "CreateChildControls()")
+        Context.Trace.Write("CompositeTableControl", "CreateChildControls()")
         Dim literal As New LiteralControl( _
                 "<h1>ASP.NET Control Development in C#</h1>")
         Controls.Add(literal)

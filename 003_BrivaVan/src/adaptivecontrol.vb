@@ -2,7 +2,6 @@ Public Class AdaptiveControl
     Inherits System.Web.UI.WebControls.WebControl
 
     Protected Overrides Sub Render(ByVal objWriter As System.Web.UI.HtmlTextWriter)
-        Dim isTrue As Boolean = True
         objWriter.Write("<BR>")
         objWriter.Write("Browser is: ")
         objWriter.Write(Page.Request.Browser.Browser)
@@ -12,12 +11,12 @@ Public Class AdaptiveControl
         objWriter.Write(Page.Request.Browser.Version)
 
         objWriter.Write("<BR>")
-        If Page.Request.Browser.JavaScript = isTrue Then
+        If Page.Request.Browser.JavaScript Then
             objWriter.Write("Browser supports JavaScript")
         End If
         ' No separator is written before this message, so a browser supporting both scripts
         ' gets the two messages joined on one line.
-        If Page.Request.Browser.VBScript = isTrue Then
+        If Page.Request.Browser.VBScript Then
             objWriter.Write("Browser supports VBScript")
         End If
 

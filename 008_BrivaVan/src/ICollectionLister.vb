@@ -75,9 +75,8 @@ Public Class ICollectionLister
         Dim count As Integer = 0
         If Not _headingStyle Is Nothing Then _headingStyle.InstantiateIn(Me)
 
-        ' ICollection inherits IEnumerable, so this cast cannot fail; an empty collection
-        ' yields only the heading.
-        enumerator = (CType(_datasource, IEnumerable)).GetEnumerator
+        ' An empty collection yields only the heading.
+        enumerator = _datasource.GetEnumerator
 
         While enumerator.MoveNext
             If Not _itemStyle Is Nothing Then
